@@ -1,0 +1,4 @@
+Public Module Util
+	Public TimeToStop As Boolean = False
+
+End Module
