@@ -1069,7 +1069,7 @@ Public Class AsyncHttpRequest
             End If
             If (bMatched = False AndAlso RemoteAdminEnabled()) Then
                 bMatched = URLStartsWith(sUrl, "/RemoteAdmin")
-                RequiredProc = RequestProcessor.Managed
+                If (bMatched = True) Then RequiredProc = RequestProcessor.Managed
             End If
 
         End If

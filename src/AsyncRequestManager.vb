@@ -26,10 +26,10 @@ Public Class AsyncRequestManager
 
     End Sub
 
-    Private Requests As Dictionary(Of String, Protocols.HTTPMail.Response.AsyncHttpRequest) = New Dictionary(Of String, Protocols.HTTPMail.Response.AsyncHttpRequest)
+    Private Requests As Dictionary(Of String, AsyncHttpRequest) = New Dictionary(Of String, AsyncHttpRequest)
     Private PendingRequestLock As Object = New Object()
 
-    Public Sub RegisterPendingRequest(ByVal Id As String, ByVal Request As Protocols.HTTPMail.Response.AsyncHttpRequest)
+    Public Sub RegisterPendingRequest(ByVal Id As String, ByVal Request As AsyncHttpRequest)
         SyncLock PendingRequestLock
             Try
                 ' A duplicate Id makes Add throw; the exception is logged and the first

@@ -17,7 +17,7 @@ Public Class MEIISModule
 #Region "HTTPMailLib Context"
 	Private ro_Instance As MERegisteredObject = MERegisteredObject.Instance
 	Public Declare Function HTTPMailLib_Init Lib "HTTPMailLib.DLL" _
-						   (Optional ByRef InstanceName As String = "") As Integer
+						   (<MarshalAs(UnmanagedType.LPStr)> Optional ByRef InstanceName As String = "") As Integer
 
 	Public Declare Function HTTPMailLib_Uninit Lib "HTTPMailLib.DLL" () As Integer
 #End Region
@@ -140,6 +140,7 @@ Public Class MEIISModule
 
 	Public Sub Init(ByVal application As HttpApplication) Implements IHttpModule.Init
 		AddHandler application.BeginRequest, AddressOf Me.Application_BeginRequest
+		ME_Init()
 	End Sub
 
 	Public Shared Sub ResetUsageCount()
@@ -594,6 +595,7 @@ Public Class MEIISModule
 	End Sub
 
 	Public Sub Dispose() Implements IHttpModule.Dispose
+		ME_UnInit()
 	End Sub
 
 	Public Class ArgumentHelper
