@@ -132,6 +132,10 @@ Public Class AsyncHttpRequest
             CompleteAsyncResponse()
 
         Catch ex As Exception
+            ' Response.End() aborts this thread where ASP.NET can still time the request out;
+            ' the request is completed all the same, or it would never end.
+            If TypeOf ex Is ThreadAbortException Then Thread.ResetAbort()
+            If Not _IsCompleted Then CompleteAsyncResponse()
         End Try
     End Sub
 
