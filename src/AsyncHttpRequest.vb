@@ -568,7 +568,9 @@ Public Class AsyncHttpRequest
                     SendHTTPStatus(Context, "400 Bad Request", "SOAP/XML Parse Error")
                 End If
 
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
+                ' Response.End() inside the Try (SendForbidden, SendHTTPStatus) may abort the
+                ' thread; that is the answer already sent, not an error.
                 LogAdminHTTPRequest("Unspecified Error:" & ex.ToString, Context)
                 SendHTTPStatus(Context, "400 Bad Request", "System Error")
             End Try

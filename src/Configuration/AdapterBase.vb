@@ -109,34 +109,29 @@ Namespace Global.CylaTia.Configuration
 		''' Reads the table, from the cache where UseCache is set on a read-only adapter.
 		''' </summary>
 		Public Function Open(ByVal UseCache As Boolean) As Boolean
-			Try
-				LastError = Nothing
-				If Not File.Exists(TablePath) Then
-					Directory.CreateDirectory(ConfigRoot)
-					Using oSchema As Stream = GetType(AdapterBase).Assembly.GetManifestResourceStream(Table.ToString & ".tsv"), oFile As Stream = File.Create(TablePath)
-						oSchema.CopyTo(oFile)
-					End Using
-				End If
+			Return Attempt(Sub()
+							   If Not File.Exists(TablePath) Then
+								   Directory.CreateDirectory(ConfigRoot)
+								   Using oSchema As Stream = GetType(AdapterBase).Assembly.GetManifestResourceStream(Table.ToString & ".tsv"), oFile As Stream = File.Create(TablePath)
+									   oSchema.CopyTo(oFile)
+								   End Using
+							   End If
 
-				If Not (UseCache AndAlso Access = AdapterAccess.ReadOnly) Then
-					Data = ReadTable()
-					Return True
-				End If
+							   If Not (UseCache AndAlso Access = AdapterAccess.ReadOnly) Then
+								   Data = ReadTable()
+								   Return
+							   End If
 
-				Dim dtWritten As DateTime = File.GetLastWriteTimeUtc(TablePath)
-				SyncLock TableCache
-					Dim oCached As Tuple(Of DateTime, ValueTable) = Nothing
-					If Not TableCache.TryGetValue(TablePath, oCached) OrElse oCached.Item1 <> dtWritten Then
-						oCached = Tuple.Create(dtWritten, ReadTable())
-						TableCache(TablePath) = oCached
-					End If
-					Data = oCached.Item2
-				End SyncLock
-				Return True
-			Catch ex As Exception
-				LastError = ex
-				Return False
-			End Try
+							   Dim dtWritten As DateTime = File.GetLastWriteTimeUtc(TablePath)
+							   SyncLock TableCache
+								   Dim oCached As Tuple(Of DateTime, ValueTable) = Nothing
+								   If Not TableCache.TryGetValue(TablePath, oCached) OrElse oCached.Item1 <> dtWritten Then
+									   oCached = Tuple.Create(dtWritten, ReadTable())
+									   TableCache(TablePath) = oCached
+								   End If
+								   Data = oCached.Item2
+							   End SyncLock
+						   End Sub)
 		End Function
 
 		Private Function ReadTable() As ValueTable
@@ -196,20 +191,28 @@ Namespace Global.CylaTia.Configuration
 		End Sub
 
 		''' <summary>
-		''' Runs a change on the open table, saving the file where Save is set; LastError holds
-		''' what made it fail.
+		''' Runs Action; LastError holds what made it fail.
 		''' </summary>
-		Private Function Change(ByVal Action As Action, ByVal Save As Boolean) As Boolean
+		Private Function Attempt(ByVal Action As Action) As Boolean
 			Try
 				LastError = Nothing
-				If Access <> AdapterAccess.ReadWrite Then Throw New InvalidOperationException(Table.ToString & " is open read-only")
 				Action()
-				If Save Then SaveTable()
 				Return True
 			Catch ex As Exception
 				LastError = ex
 				Return False
 			End Try
+		End Function
+
+		''' <summary>
+		''' Runs a change on the open table, saving the file where Save is set.
+		''' </summary>
+		Private Function Change(ByVal Action As Action, ByVal Save As Boolean) As Boolean
+			Return Attempt(Sub()
+							   If Access <> AdapterAccess.ReadWrite Then Throw New InvalidOperationException(Table.ToString & " is open read-only")
+							   Action()
+							   If Save Then SaveTable()
+						   End Sub)
 		End Function
 
 		Public Function Add(ByVal Values As ColumnValues, ByVal Save As Boolean) As Boolean

@@ -49,18 +49,23 @@ int HTTPMailLib_Init(char **instance_name)
 	return 1;
 }
 
+/* Drops the answers that are still pending; the caller holds the lock. */
+static void drop_pending(void)
+{
+	while (pending_list) {
+		struct pending *p = pending_list;
+		pending_list = p->next;
+		free(p->response);
+		free(p);
+	}
+}
+
 /* The last instance drops the answers that are still pending. */
 int HTTPMailLib_Uninit(void)
 {
 	pthread_mutex_lock(&lock);
-	if (instances > 0 && --instances == 0) {
-		while (pending_list) {
-			struct pending *p = pending_list;
-			pending_list = p->next;
-			free(p->response);
-			free(p);
-		}
-	}
+	if (instances > 0 && --instances == 0)
+		drop_pending();
 	pthread_mutex_unlock(&lock);
 	return 1;
 }
@@ -223,12 +228,7 @@ void GlobalProcessPingList(int finalise_all)
 
 	if (finalise_all) {
 		pthread_mutex_lock(&lock);
-		while (pending_list) {
-			struct pending *p = pending_list;
-			pending_list = p->next;
-			free(p->response);
-			free(p);
-		}
+		drop_pending();
 		pthread_mutex_unlock(&lock);
 	}
 }

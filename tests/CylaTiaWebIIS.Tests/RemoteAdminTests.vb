@@ -55,6 +55,14 @@ Public Class RemoteAdminTests
 		Assert.Equal(400, CInt(oResponse.StatusCode))
 		Assert.Equal("SOAP/XML Parse Error", Text(oResponse))
 
+		oResponse = RemoteAdmin("AddItem", "Login", Params("Values", "Nickname=x"))
+		Assert.Equal(403, CInt(oResponse.StatusCode))
+		Assert.Equal("Unknown column Nickname", Text(oResponse))
+
+		Dim sTable = LoginTable()
+		Assert.Equal(403, CInt(RemoteAdmin("DeleteItem", "Login").StatusCode))
+		Assert.Equal(sTable, LoginTable())
+
 		oResponse = RemoteAdmin("FetchTable", "NoSuchTable")
 		Assert.Equal(400, CInt(oResponse.StatusCode))
 		Assert.Equal("System Error", Text(oResponse))
