@@ -140,7 +140,10 @@ Public Class MEIISModule
 
 	Public Sub Init(ByVal application As HttpApplication) Implements IHttpModule.Init
 		AddHandler application.BeginRequest, AddressOf Me.Application_BeginRequest
-		ME_Init()
+		' ASP.NET starts several application instances at once; the first initialises the library.
+		SyncLock GetType(MEIISModule)
+			ME_Init()
+		End SyncLock
 	End Sub
 
 	Public Shared Sub ResetUsageCount()
@@ -595,7 +598,9 @@ Public Class MEIISModule
 	End Sub
 
 	Public Sub Dispose() Implements IHttpModule.Dispose
-		ME_UnInit()
+		SyncLock GetType(MEIISModule)
+			ME_UnInit()
+		End SyncLock
 	End Sub
 
 	Public Class ArgumentHelper
