@@ -68,4 +68,11 @@ Public Class RemoteAdminTests
 		Assert.Equal("System Error", Text(oResponse))
 	End Sub
 
+	<Fact>
+	Public Sub ConcurrentRequestsEachGetTheirAnswer()
+		Dim aStatus = Enumerable.Range(0, 64).AsParallel.WithDegreeOfParallelism(8).Select(Function(i) CInt(RemoteAdmin("Connect", "Login", Login:="bob@acme:pw").StatusCode)).ToList
+
+		Assert.All(aStatus, Sub(s) Assert.Equal(403, s))
+	End Sub
+
 End Class
