@@ -533,6 +533,9 @@ Public Class AsyncHttpRequest
                             Finally
                                 oAdapter.Close()
                             End Try
+                        Else
+                            bResult = False
+                            logonError = oAdapter.LastError
                         End If
 
                     End If

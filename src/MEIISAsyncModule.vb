@@ -13,8 +13,8 @@ Public Class MEIISAsyncModule
     ' to stop.
     Private Sub Dispose() Implements System.Web.IHttpModule.Dispose
         ' The flag is shared, so every wait loop in DoAsyncWork exits within about a second of
-        ' this.
-        Util.TimeToStop = True
+        ' this: it is set only when the application shuts down, not when one pooled instance goes.
+        If Hosting.HostingEnvironment.ShutdownReason <> ApplicationShutdownReason.None Then Util.TimeToStop = True
     End Sub
 
 

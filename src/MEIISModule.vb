@@ -311,6 +311,8 @@ Public Class MEIISModule
 			Dim path = oRequest.Path.ToString.ToLowerInvariant
 			If AsyncHttpRequest.URLStartsWith(path, "/ews") Then
 				oProtcol = WebProtocol.EWS
+			ElseIf AsyncHttpRequest.URLMatches(path, "/microsoft-server-activesync") Then
+				oProtcol = WebProtocol.EAS
 			Else
 				If AsyncHttpRequest.URLMatches(oRequest.Url.AbsolutePath, "/mapi/") Then
 					oProtcol = WebProtocol.MAPI

@@ -12,9 +12,9 @@ Public Class SyncModule
     ' to stop.
     Private Sub Dispose() Implements System.Web.IHttpModule.Dispose
 
-        ' This is the same shared flag DoAsyncWork polls, so disposing this module also
-        ' releases requests held by MEIISAsyncModule.
-        Util.TimeToStop = True
+        ' This is the same shared flag DoAsyncWork polls, so it is set only when the application
+        ' shuts down, not when ASP.NET disposes one pooled instance while the others run on.
+        If System.Web.Hosting.HostingEnvironment.ShutdownReason <> System.Web.ApplicationShutdownReason.None Then Util.TimeToStop = True
 
     End Sub
 

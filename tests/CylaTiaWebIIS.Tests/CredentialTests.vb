@@ -45,14 +45,15 @@ Public Class CredentialTests
 	End Sub
 
 	<Theory>
-	<InlineData("us", "", 0, ValidationResult.Failure)>
-	<InlineData("", "fr,us", 1, ValidationResult.Failure)>
-	<InlineData("", "fr,us", 0, ValidationResult.Success)>
-	Public Sub CountriesDeniedForLoginOrForTheService(ByVal LoginBlock As String, ByVal EWSBlock As String, ByVal BlockServices As Integer, ByVal Expected As ValidationResult)
+	<InlineData("EWS/Exchange.asmx", "us", "", 0, ValidationResult.Failure)>
+	<InlineData("EWS/Exchange.asmx", "", "fr,us", 1, ValidationResult.Failure)>
+	<InlineData("EWS/Exchange.asmx", "", "fr,us", 0, ValidationResult.Success)>
+	<InlineData("Microsoft-Server-ActiveSync", "", "fr,us", 1, ValidationResult.Failure)>
+	Public Sub CountriesDeniedForLoginOrForTheService(ByVal Page As String, ByVal LoginBlock As String, ByVal ServiceBlock As String, ByVal BlockServices As Integer, ByVal Expected As ValidationResult)
 		SetReg("\Services\Login", "CountryBlock", LoginBlock)
-		SetReg("\Services\EWS", "CountryBlock", EWSBlock)
+		SetReg("\Services\" & If(Page.StartsWith("EWS"), "EWS", "EAS"), "CountryBlock", ServiceBlock)
 		SetReg("\Providers\Authentication", "BlockServicesByCountry", BlockServices)
-		Dim oContext As New HttpContext(New TestRequest("EWS/Exchange.asmx", "", "8.8.8.8"))
+		Dim oContext As New HttpContext(New TestRequest(Page, "", "8.8.8.8"))
 
 		Assert.Equal(Expected, Check("admin@acme:secret", "SYSADMIN", oContext.Request))
 		Dim sAudit = File.ReadAllLines(Root & "/logs/Audit.log").Last

@@ -63,6 +63,13 @@ Public Class RemoteAdminTests
 		Assert.Equal(403, CInt(RemoteAdmin("DeleteItem", "Login").StatusCode))
 		Assert.Equal(sTable, LoginTable())
 
+		' A table file that can't be read: the request fails, not "Success" with nothing done.
+		Dim sDomains = File.ReadAllText(Root & "/config/SMTPDomain.tsv")
+		File.WriteAllText(Root & "/config/SMTPDomain.tsv", "")
+		oResponse = RemoteAdmin("AddItem", "SMTPDomain", Params("Values", "Domain=x.com"))
+		File.WriteAllText(Root & "/config/SMTPDomain.tsv", sDomains)
+		Assert.Equal(403, CInt(oResponse.StatusCode))
+
 		oResponse = RemoteAdmin("FetchTable", "NoSuchTable")
 		Assert.Equal(400, CInt(oResponse.StatusCode))
 		Assert.Equal("System Error", Text(oResponse))

@@ -46,6 +46,11 @@ Public Class StopTests
 		oContext.Response.Flush()
 		Assert.Equal(408, oRequest.Status)
 
+		' ASP.NET disposes a pooled instance while the application runs on: the stop flag stays clear.
+		For Each oPooled As IHttpModule In {New SyncModule, New MEIISAsyncModule}
+			oPooled.Init(New HttpApplication)
+			oPooled.Dispose()
+		Next
 		Assert.False(Util.TimeToStop)
 		MERegisteredObject.Instance.Stop(False)
 		Assert.True(Util.TimeToStop)
