@@ -136,6 +136,7 @@ Public Class AsyncHttpRequest
             ' the request is completed all the same, or it would never end.
             If TypeOf ex Is ThreadAbortException Then Thread.ResetAbort()
             If Not _IsCompleted Then CompleteAsyncResponse()
+            If Not TypeOf ex Is ThreadAbortException Then EventLog.WriteEntry("CylaTia", "ProcessAsyncHttpRequest:: Error:" & ex.Message)
         End Try
     End Sub
 
@@ -175,7 +176,8 @@ Public Class AsyncHttpRequest
             'In this case, the request has been processed 
             ProcessResponse(Context, State)
 
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
+            EventLog.WriteEntry("CylaTia", "ProcessSyncHttpRequest:: Error:" & ex.Message)
         End Try
     End Sub
 
@@ -409,7 +411,7 @@ Public Class AsyncHttpRequest
             Try
 
                 oParams = New Dictionary(Of String, String)
-                DeSerializeParams(ParamsNode, SoapRequest.nm, oParams)
+                If Not DeSerializeParams(ParamsNode, SoapRequest.nm, oParams) Then oParams = Nothing
 
             Catch ex As Exception
                 oParams = Nothing

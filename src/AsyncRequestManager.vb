@@ -12,9 +12,11 @@ Public Class AsyncRequestManager
     Private Shared _instance As AsyncRequestManager = Nothing
 
     Public Shared Function getInstance() As AsyncRequestManager
-        If _instance Is Nothing Then
-            _instance = New AsyncRequestManager()
-        End If
+        SyncLock GetType(AsyncRequestManager)
+            If _instance Is Nothing Then
+                _instance = New AsyncRequestManager()
+            End If
+        End SyncLock
         Return _instance
     End Function
 

@@ -583,7 +583,7 @@ Public Class MEIISModule
 		System.Threading.Interlocked.Decrement(ModuleRefCount)
 		If (ModuleRefCount <= 0) Then
 			Try
-				If UseManagedPingThread() Then
+				If PingingThread IsNot Nothing Then
 					StopManagedPingingThread()
 				End If
 				HTTPMailLib_Uninit()
@@ -592,6 +592,7 @@ Public Class MEIISModule
 				' Expicit cleanup of dynamic documentation objects
 				EWSConfig.Shutdown()
 			Catch ex As Exception
+				IISDebugWriter.WriteDebugString("Library Dispose Exception: " & ex.Message, "IHttpModule")
 			End Try
 			ResetUsageCount()
 		Else
