@@ -31,7 +31,7 @@ Public Class AsyncHttpRequest
         Managed
     End Enum
 
-    Private Shared ServiceCARDDAV As Integer = -1
+    Private Shared ServiceCardDAV As Integer = -1
     Private Shared ServiceCalDAV As Integer = -1
     Private Shared ServiceMyFiles As Integer = -1
     Private Shared ServiceSyncML As Integer = -1
@@ -40,13 +40,13 @@ Public Class AsyncHttpRequest
 
     Private Shared Function CardDAVEnabled() As Boolean
 
-        If (ServiceCARDDAV = -1) Then
-            ServiceCARDDAV = RegistryAccess.GetRegistryLong( _
+        If (ServiceCardDAV = -1) Then
+            ServiceCardDAV = RegistryAccess.GetRegistryLong( _
                         "SOFTWARE\CylaTia\CylaTia\Services\Protocol", _
                         "CardDAV", 1, "")
         End If
 
-        Return (ServiceCARDDAV = 1)
+        Return (ServiceCardDAV = 1)
     End Function
 
     Private Shared Function RemoteAdminEnabled() As Boolean
@@ -449,7 +449,7 @@ Public Class AsyncHttpRequest
                 Dim SoapRequest As New RemoteAdminSOAPRequest
                 Dim sValue As String = String.Empty
                 Dim bResult As Boolean = True
-                Dim logonError As Exception = Nothing
+                Dim requestError As Exception = Nothing
 
                 If (SoapRequest.TryParse(sSoapMessage)) Then
 
@@ -528,22 +528,22 @@ Public Class AsyncHttpRequest
 
                                 End Select
 
-                                logonError = oAdapter.LastError
+                                requestError = oAdapter.LastError
                             Catch Er As Exception
                                 oAdapter.AddJournalEntry("Request Failed:" & Er.ToString, EventSeverity.Warning)
-                                logonError = Er
+                                requestError = Er
                             Finally
                                 oAdapter.Close()
                             End Try
                         Else
                             bResult = False
-                            logonError = oAdapter.LastError
+                            requestError = oAdapter.LastError
                         End If
 
                     End If
 
 
-                    If (logonError Is Nothing) Then
+                    If (requestError Is Nothing) Then
                         Response.ContentType = "text/xml"
 
                         Dim xmlSettings As XmlWriterSettings = New XmlWriterSettings()
@@ -556,7 +556,7 @@ Public Class AsyncHttpRequest
                         Using xmlWriter As XmlWriter = XmlWriter.Create(Response.OutputStream, xmlSettings)
 
                             RemoteAdminSOAPRequest.WriteResponseHeader(xmlWriter)
-                            RemoteAdminSOAPRequest.WriteResponseMessageHeader(xmlWriter, IIf(bResult, "Success", "Failure"), logonError)
+                            RemoteAdminSOAPRequest.WriteResponseMessageHeader(xmlWriter, IIf(bResult, "Success", "Failure"), requestError)
                             xmlWriter.WriteRaw(sValue)
                             RemoteAdminSOAPRequest.WriteResponseMessageFooter(xmlWriter)
                             RemoteAdminSOAPRequest.WriteResponseFooter(xmlWriter)
@@ -565,7 +565,7 @@ Public Class AsyncHttpRequest
                         End Using
 
                     Else
-                        SendForbidden(Context, logonError.Message)
+                        SendForbidden(Context, requestError.Message)
                     End If
 
                 Else
@@ -930,10 +930,10 @@ Public Class AsyncHttpRequest
             Response.StatusDescription = sDescription
 
             ' parse out the protocol specific headers
-            For Each asLines_sLine As String In asLines
+            For Each sLine As String In asLines
 
                 ' now convert the result line to the HTTP Header and value coordinate
-                Dim idxSep As Long = asLines_sLine.IndexOf(HeaderNameValueDelimiter)
+                Dim idxSep As Long = sLine.IndexOf(HeaderNameValueDelimiter)
 
                 If (idxSep > 0) Then
 
@@ -944,8 +944,8 @@ Public Class AsyncHttpRequest
                     ' so we'll simply deliver another header we strip off the Content-Length header and
                     ' the Server header
                     Dim idxValue As Long = idxSep + HeaderNameValueDelimiter.Length
-                    Dim sHeader As String = asLines_sLine.Substring(0, idxSep)
-                    Dim sValue As String = asLines_sLine.Substring(idxValue)
+                    Dim sHeader As String = sLine.Substring(0, idxSep)
+                    Dim sValue As String = sLine.Substring(idxValue)
 
                     Select Case LCase(sHeader)
 

@@ -55,7 +55,7 @@ Public Class AsyncRequestManager
                 Dim ResponseLength As Integer
                 Dim ResponseBuffer() As Byte = Nothing
                 Dim Request As AsyncHttpRequest = Requests(Id)
-                Dim GotDate As Boolean = False
+                Dim GotData As Boolean = False
                 Dim GetEventResponseDataResult As Integer = 0
                 Try
 
@@ -66,7 +66,7 @@ Public Class AsyncRequestManager
                             ' gives indices 0 to 511.
                             ReDim ResponseBuffer(ResponseLength - 1)
                             Marshal.Copy(ResponsePtr, ResponseBuffer, 0, ResponseLength)
-                            GotDate = True
+                            GotData = True
                         End If
                     End If
 
@@ -81,7 +81,7 @@ Public Class AsyncRequestManager
 
                 ' Without data the request stays registered, so a later call for the same Id
                 ' can still complete it.
-                If GotDate Then
+                If GotData Then
                     Result = Request.CompleteEventDrivenResponse(GetEventResponseDataResult, ResponseBuffer)
                     Requests.Remove(Id)
                 End If

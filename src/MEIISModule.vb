@@ -306,26 +306,26 @@ Public Class MEIISModule
 	End Function
 
 	Public Shared Function GetWebProtocol(ByRef oRequest As HttpRequest) As WebProtocol
-		Dim oProtcol As WebProtocol
+		Dim oProtocol As WebProtocol
 		If Not oRequest Is Nothing Then
 			Dim path = oRequest.Path.ToString.ToLowerInvariant
 			If AsyncHttpRequest.URLStartsWith(path, "/ews") Then
-				oProtcol = WebProtocol.EWS
+				oProtocol = WebProtocol.EWS
 			ElseIf AsyncHttpRequest.URLMatches(path, "/microsoft-server-activesync") Then
-				oProtcol = WebProtocol.EAS
+				oProtocol = WebProtocol.EAS
 			Else
 				If AsyncHttpRequest.URLMatches(oRequest.Url.AbsolutePath, "/mapi/") Then
-					oProtcol = WebProtocol.MAPI
+					oProtocol = WebProtocol.MAPI
 				Else
 					If AsyncHttpRequest.URLMatches(oRequest.Url.AbsolutePath, "/remoteadmin") Then
-						oProtcol = WebProtocol.Remote
+						oProtocol = WebProtocol.Remote
 					Else
-						oProtcol = WebProtocol.Unspecified
+						oProtocol = WebProtocol.Unspecified
 					End If
 				End If
 			End If
 		End If
-		Return oProtcol
+		Return oProtocol
 	End Function
 
 	' Validates a basic authorisation string 
@@ -474,14 +474,14 @@ Public Class MEIISModule
 								country = SystemOption.GetCountryCodeByIPAddress(strIPAddress)
 							End If
 							Dim sourceText As String = "WEBMAIL"
-							Dim oProtol = GetWebProtocol(oRequest)
+							Dim oProtocol = GetWebProtocol(oRequest)
 
 							modAudit.RecordEntry(domain, username, country, strIPAddress, "Login-HTTP")
 							If Not String.IsNullOrEmpty(country) Then
 								Dim isDenied As Boolean = (Administration.SystemOption.CountryIsPermitted(country, UserCredentials.Account, username, "Login") = Administration.SystemOption.SystemOptionResult.Denied)
 								If Not isDenied AndAlso BlockServicesByCountry.GetValue = 1 Then
 									Dim strCountries As String = String.Empty
-									Select Case oProtol
+									Select Case oProtocol
 										Case WebProtocol.EWS
 											strCountries = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\EWS", "CountryBlock", "", "")
 										Case WebProtocol.EAS
