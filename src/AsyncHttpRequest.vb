@@ -188,7 +188,6 @@ Public Class AsyncHttpRequest
     Public Shared Sub ProcessRequest(ByVal Context As HttpContext, _
                                      ByVal State As AsyncHttpRequestState)
         Dim Request As HttpRequest = Context.Request
-        Dim Response As HttpResponse = Context.Response
 
 
         Select Case GetRequestProcessor(Request)
@@ -478,8 +477,6 @@ Public Class AsyncHttpRequest
                     Else
 
                         Dim enumTable As Configuration.Schemas.Tables = System.[Enum].Parse(GetType(Configuration.Schemas.Tables), SoapRequest.sTableName, True)
-                        Dim ScopeNode As XmlNode = SoapRequest.xMethodNode.SelectSingleNode("//m:ColumnMatchingRules", SoapRequest.nm)
-
                         Dim ColumnMatchingRules As ColumnMatchingRules = GetScope(SoapRequest)
 
                         Dim xValuesNode As XmlNode = SoapRequest.xBody.SelectSingleNode("//m:Values", SoapRequest.nm)
@@ -749,7 +746,6 @@ Public Class AsyncHttpRequest
 
                             Dim oAdminAccess As New AdminAccess
                             Dim sSourceIp As String = MEIISModule.GetSourceIPAddress(Request)
-                            Dim CacheController = Context.Response
                             If (oAdminAccess.IPAddressIsGranted(sSourceIp)) Then
                                 Context.Response.Write("Remote Access is granted for SYSADMINS from: " & sSourceIp)
                             Else
@@ -863,7 +859,6 @@ Public Class AsyncHttpRequest
     ''' </summary>
     Private Shared Function ProcessResponse(ByVal Context As HttpContext, _
                                             ByVal State As AsyncHttpRequestState) As Int32
-        Dim Request As HttpRequest = Context.Request
         Dim Response As HttpResponse = Context.Response
 
         Dim sResponse As String = ""
@@ -1130,7 +1125,6 @@ Public Class AsyncHttpRequest
     Private Shared Function AssembleRequestString(Context As System.Web.HttpContext) As Byte()
         Dim MEHTTPRequest As Byte()
         Dim Request As System.Web.HttpRequest = Context.Request
-        Dim Response As System.Web.HttpResponse = Context.Response
 
         ' first reconstruct the request
         Dim sStrippedUrl As String = Request.RawUrl
