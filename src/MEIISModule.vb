@@ -61,8 +61,7 @@ Public Class MEIISModule
 	End Property
 
 	Private Shared Function IsInstallationPending() As Boolean
-		Dim ret = RegistryAccess.GetRegistryLong("Software\CylaTia\CylaTia", "EAS App Pool State", Nothing, "") = 2
-		Return ret
+		Return RegistryAccess.GetRegistryLong("Software\CylaTia\CylaTia", "EAS App Pool State", Nothing, "") = 2
 	End Function
 
 	Private Shared Function UseManagedPingThread() As Boolean
@@ -154,26 +153,23 @@ Public Class MEIISModule
 		'/CYLATIA.WEBSERVICES/WSGATEWAY/*.DSP
 		Dim filePath As String = context.Request.FilePath
 		Dim extension As String = System.Web.VirtualPathUtility.GetExtension(filePath)
-		Dim bIsWebServicesRequest As Boolean = False
 
 		If ((filePath.ToUpper.Contains("WEBSERVICES") And (extension.ToUpper.Contains(".ASMX")))) Then
 			Return True
 		End If
 
-		Return bIsWebServicesRequest
+		Return False
 	End Function
 
 
 
 	Public Shared Function ShutdownAppDomain() As Boolean
-		Dim IsEnabled As Boolean = RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia", "ActiveSync Shutdown App Domain", Nothing, "") = 1
-		Return IsEnabled
+		Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia", "ActiveSync Shutdown App Domain", Nothing, "") = 1
 	End Function
 
 
 	Public Function WebServicesEnabled() As Boolean
-		Dim IsEnabled As Boolean = RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Administration", "Web Services", Nothing, "") = 1
-		Return IsEnabled
+		Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Administration", "Web Services", Nothing, "") = 1
 	End Function
 
 	Private Shared Function GetLogDirectory() As String
@@ -276,7 +272,6 @@ Public Class MEIISModule
 			End Using
 		Else ' PROVIDER_PLATFORM_SQL
 			Using oLogin As New Providers.Login(Nothing, Nothing) With {.UseCache = True}
-				oLogin.UseCache = True
 				ConfigureJournalWriter()
 				oLogin.SetActivityWriter(ActivityWriter, IISDebugWriter.GetDebugLogLevel())
 				oResult = oLogin.Validate(UserCredentials, sPassword)

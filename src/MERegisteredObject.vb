@@ -15,8 +15,7 @@ Public Class MERegisteredObject
 	Private Sub New()
 
 		Try
-			Dim s As String = "IISModule registered with hosting environment"
-			IISDebugWriter.WriteDebugString(s, "IRegisteredObject")
+			IISDebugWriter.WriteDebugString("IISModule registered with hosting environment", "IRegisteredObject")
 		Catch ex As Exception
 		End Try
 
