@@ -692,7 +692,7 @@ Public Class AsyncHttpRequest
                     Select Case MEIISModule.ValidHTTPCredentials(Authorisation, Request, "", ParsedLogin)
                         Case -1
                             HTTPResponse(Context, "429 System Error")
-                        Case 1
+                        Case ValidationResult.Success
                             ProcessAdminHTTPRequest(Context, State, ParsedLogin)
                         Case Else
                             IssueChallenge(Context, "RemoteAdmin")
@@ -723,7 +723,7 @@ Public Class AsyncHttpRequest
                     Case -1
                         LogActivity("429 System Error")
                         HTTPResponse(Context, "429 System Error")
-                    Case 1
+                    Case ValidationResult.Success
                         'For debug, any system admin is directed to the status page
                         Dim bShowStatus As Boolean = False
 
@@ -999,7 +999,7 @@ Public Class AsyncHttpRequest
 
     Private Shared Function GetRequestProcessor(oRequest As System.Web.HttpRequest) As RequestProcessor
         Dim RequiredProc As RequestProcessor = RequestProcessor.Unhandled
-        Dim sUrl As String = oRequest.Path.ToString
+        Dim sUrl As String = oRequest.Path
 
         ' for safety, we won't allow paths to contain an up-directory
         ' while other detection functions will check against that, other parts

@@ -303,7 +303,7 @@ Public Class MEIISModule
 	Public Shared Function GetWebProtocol(ByRef oRequest As HttpRequest) As WebProtocol
 		Dim oProtocol As WebProtocol
 		If Not oRequest Is Nothing Then
-			Dim path = oRequest.Path.ToString.ToLowerInvariant
+			Dim path = oRequest.Path.ToLowerInvariant
 			If AsyncHttpRequest.URLStartsWith(path, "/ews") Then
 				oProtocol = WebProtocol.EWS
 			ElseIf AsyncHttpRequest.URLMatches(path, "/microsoft-server-activesync") Then
