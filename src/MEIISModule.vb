@@ -507,7 +507,7 @@ Public Class MEIISModule
 					End If
 
 				Else
-					' No password or err_contextent username
+					' No password or nonexistent username
 				End If
 			Else
 				' No basic auth
@@ -557,7 +557,7 @@ Public Class MEIISModule
 						response.End()
 					End If
 				Else
-					' No creds, request new auth attown
+					' No creds, request new auth attempt
 					response.Clear()
 					response.Buffer = True
 					response.Status = "401 Unauthorized"
